@@ -194,6 +194,7 @@ Partial Public Class ZGATE
 
                     Array_TERM(indice).Mac_Address = Replace(MyFileIni(riga), "[", "").Replace("]", "")
                     Array_TERM(indice).HRSTOP = ""
+                    Array_TERM(indice).Group = Support.GetINIString("GROUP", "GLOBAL", Array_TERM(indice).Mac_Address, "")
 
                     'Indice array
                     indice += 1
@@ -254,6 +255,29 @@ Partial Public Class ZGATE
         End If
 
 
+    End Sub
+
+    'Attende le richieste dei terminali: ognuna è servita da un Worker su un thread proprio
+    Private Sub CoreProcessRequest()
+        While listener IsNot Nothing AndAlso listener.IsListening
+            Try
+                Dim context As HttpListenerContext = listener.GetContext()
+                ' Index 0, the placeholder, stands for a MAC that no section of the INI file names.
+                Dim indice As Integer = 0
+                For i As Integer = 1 To Array_TERM.Count - 1
+                    If String.Equals(Array_TERM(i).Mac_Address, context.Request.QueryString(X1HTTPReply.tag_mac), StringComparison.OrdinalIgnoreCase) Then
+                        indice = i
+                        Exit For
+                    End If
+                Next
+                Dim t4 As New Threading.Thread(AddressOf New X1HTTPDemo.Worker(context, httpreply, indice).ProcessRequest)
+                t4.Start()
+            Catch ex As Exception
+                ' OnStop stops the listener, and GetContext throws: the loop ends without logging.
+                If Not listener.IsListening Then Exit While
+                Support.WriteToEventLog(ex.ToString, 0)
+            End Try
+        End While
     End Sub
 
     Private Sub ZGATE_Disposed(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Disposed
