@@ -60,6 +60,7 @@ Partial Class Worker
                 response = context.Response
                 response.ContentType = "text/plain"
                 response.StatusCode = 404
+                response.Close()
                 WriteToEventLog("Not Found", 1)
             Else
                 Dim replyString As StringBuilder = New StringBuilder
