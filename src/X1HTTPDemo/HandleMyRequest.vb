@@ -45,10 +45,18 @@ Partial Class Worker
                 extra = httpoptions.onlineextra
             Case Else
                 If Not X1HTTPReply.keepalivereply Then Return False
+                Consegne(request, Current_MAC, Current_GROUP)
                 If httpoptions.syncdate Then replyString.Append(X1HTTPReply.tag_date & "=" & Now.ToString("yyyyMMdd") & vbCrLf)
                 If httpoptions.synctime Then replyString.Append(X1HTTPReply.tag_time & "=" & Now.ToString("HHmmss") & vbCrLf)
                 If httpoptions.ipKeepalive <> "" Then replyString.Append(X1HTTPReply.tag_ip & "=" & httpoptions.ipKeepalive & vbCrLf)
                 If httpoptions.keepaliveextra <> "" Then replyString.Append(ConvertCrLf(httpoptions.keepaliveextra))
+                ' One file or one command is out at a time; ProcessRequest appends the file's bytes.
+                If Array_TERM(xz).Waiting And Array_TERM(xz).FileSent <> "" Then
+                    replyString.Append(X1HTTPReply.tag_fileok & "=" & Array_TERM(xz).Nome_File & vbCrLf)
+                    replyString.Append(X1HTTPReply.tag_hash & "=" & MD5CalcFile(File.ReadAllText(Array_TERM(xz).FileSent)) & vbCrLf)
+                ElseIf Array_TERM(xz).Waiting Then
+                    replyString.Append(X1HTTPReply.tag_commandok & "=" & Array_TERM(xz).array_Ana(0) & vbCrLf)
+                End If
                 Return True
         End Select
 
@@ -60,5 +68,72 @@ Partial Class Worker
         If extra <> "" Then replyString.Append(ConvertCrLf(extra))
         Return True
     End Function
+    ''' <summary>
+    ''' Takes the terminal's confirmations, converts and distributes what waits for it, and picks
+    ''' the next file of its folder, else its next command, when nothing is out.
+    ''' </summary>
+    Private Sub Consegne(request As HttpListenerRequest, Current_MAC As String, Current_GROUP As String)
+        Dim Folder As String = RicercaParametriINI(Current_MAC, "OUTPUT_PATH", Current_GROUP) & RicercaParametriINI(Current_MAC, "FOLDER", Current_GROUP)
+
+        'Conferma del file inviato: un hash errato lo lascia in attesa e viene rinviato
+        If Array_TERM(xz).FileSent <> "" AndAlso String.Equals(request.QueryString(X1HTTPReply.tag_fileok), Array_TERM(xz).Nome_File, StringComparison.OrdinalIgnoreCase) _
+            AndAlso request.QueryString(X1HTTPReply.tag_hash) = MD5CalcFile(File.ReadAllText(Array_TERM(xz).FileSent)) Then
+            File.Delete(Array_TERM(xz).FileSent)
+            Array_TERM(xz).FileSent = ""
+            Array_TERM(xz).Waiting = False
+        End If
+        'Conferma del comando inviato
+        If request.QueryString(X1HTTPReply.tag_commandok) <> "" And Array_TERM(xz).Waiting And Array_TERM(xz).FileSent = "" Then
+            Array_TERM(xz).array_Ana = Array_TERM(xz).array_Ana.Skip(1).ToArray()
+            Array_TERM(xz).Waiting = False
+        End If
+
+        Copy_File_To_All(Current_MAC, Current_GROUP)
+        ' Without FOLDER, OUTPUT_PATH alone is the program's own folder: nothing there is sent.
+        If RicercaParametriINI(Current_MAC, "FOLDER", Current_GROUP) = "" OrElse Not Directory.Exists(Folder) Then Exit Sub
+
+        'Conversione anagrafiche, allarmi e causali
+        Dim Input As String = RicercaParametriINI(Current_MAC, ANA_NAME, Current_GROUP)
+        If Input <> "" AndAlso File.Exists(Folder & "\" & Input) Then
+            Dim File_Users As String = RicercaParametriINI(Current_MAC, "FILE_USERS", Current_GROUP)
+            Dim File_Cards As String = RicercaParametriINI(Current_MAC, "FILE_CARDS", Current_GROUP)
+            Dim Anagrafiche As New Converti_Ana(Folder & "\" & Input, Folder & "\command.cmd", Val(RicercaParametriINI(Current_MAC, "TERM_NR", Current_GROUP)),
+                RicercaParametriINI(Current_MAC, "CARDRNG", Current_GROUP), Folder & "\" & File_Users, Folder & "\" & File_Cards)
+            If File_Users <> "" And File_Cards <> "" Then
+                Anagrafiche.Converti_File_Anagrafiche_FILE()
+            Else
+                Anagrafiche.Converti_File_Anagrafiche_CMD()
+            End If
+        End If
+        Input = RicercaParametriINI(Current_MAC, "INPUT_ALARM", Current_GROUP)
+        Dim Output As String = RicercaParametriINI(Current_MAC, "OUTPUT_ALARM", Current_GROUP)
+        If Input <> "" And Output <> "" AndAlso File.Exists(Folder & "\" & Input) Then
+            Converti_File_Allarmi(Folder & "\" & Input, Folder & "\" & Output, RicercaParametriINI(Current_MAC, "RELE", Current_GROUP), RicercaParametriINI(Current_MAC, "FESTIVI", Current_GROUP))
+            File.Delete(Folder & "\" & Input)
+        End If
+        Input = RicercaParametriINI(Current_MAC, "INPUT_CAUS", Current_GROUP)
+        Output = RicercaParametriINI(Current_MAC, "OUTPUT_CAUS", Current_GROUP)
+        If Input <> "" And Output <> "" AndAlso File.Exists(Folder & "\" & Input) Then
+            Converti_File_Causali(Folder & "\" & Input, Folder & "\" & Output)
+            File.Delete(Folder & "\" & Input)
+        End If
+
+        'Comandi in attesa (OnStop riscrive in command.cmd quelli non confermati)
+        If (Array_TERM(xz).array_Ana Is Nothing OrElse Array_TERM(xz).array_Ana.Count = 0) AndAlso File.Exists(Folder & "\command.cmd") Then
+            Array_TERM(xz).array_Ana = File.ReadAllLines(Folder & "\command.cmd").Where(Function(riga) Trim(riga) <> "").ToArray()
+            File.Delete(Folder & "\command.cmd")
+        End If
+
+        If Not Array_TERM(xz).Waiting Then
+            Dim Da_Inviare As FileInfo = New DirectoryInfo(Folder).GetFiles().Where(Function(f) LCase(f.Name) <> "command.cmd" And LCase(f.Name) <> "lock.lck").OrderBy(Function(f) f.Name).FirstOrDefault()
+            If Da_Inviare IsNot Nothing Then
+                Array_TERM(xz).FileSent = Folder & "\" & Da_Inviare.Name
+                Array_TERM(xz).Nome_File = Da_Inviare.Name
+                Array_TERM(xz).Waiting = True
+            ElseIf Array_TERM(xz).array_Ana IsNot Nothing AndAlso Array_TERM(xz).array_Ana.Count > 0 Then
+                Array_TERM(xz).Waiting = True
+            End If
+        End If
+    End Sub
 End Class
 End Namespace
