@@ -34,6 +34,9 @@ Friend Class Converti_Ana
             Dim Out As String = ""
 
             For n As Integer = 0 To vEle.Count - 1
+                ' A row that sets no entry, such as a blank one, writes nothing.
+                X1 = ""
+                X2 = ""
                 If vEle(n).Contains(",") Then
                     ' Comma rows take the code from field 2, the name from field 3 and the
                     ' terminal from field 5; all other fields are ignored.
@@ -67,7 +70,7 @@ Friend Class Converti_Ana
                     ' Space rows take the code from the text before the first space and the name
                     ' from the rest; no terminal filter applies to them.
                     Dim prima As String = Left(vEle(n), InStr(vEle(n), " ") - 1)
-                    Dim seconda As String = Right(vEle(n), Len(vEle(n)) - InStr(vEle(n), " ") + 1)
+                    Dim seconda As String = Right(vEle(n), Len(vEle(n)) - InStr(vEle(n), " "))
                     X2 = "RM " & Right(New String("0", 10) & prima, 10) & " USERS """ & Right(New String("0", 10) & prima, 10)
                     X1 = "RM 0_000000" & Right(New String("0", 10) & prima, 10) & " CARDS 0_000000" & Right(New String("0", 10) & prima, 10) & "_0000000000_" & Right(New String("0", 10) & prima, 10) & "_0000000000_0000000000_1_00"
                     X2 = X2 & "_0000_" & Left(seconda & New String(" ", 20), 20) & "_0000000000_0000000000_1_0_0000000000"""
@@ -108,6 +111,8 @@ Friend Class Converti_Ana
         Dim Out As String = ""
         Dim OutUsers As String = ""
         For n As Integer = 0 To vEle.Count - 1
+            X1 = ""
+            X2 = ""
             If vEle(n).Contains(",") Then
                 vEleSpl = vEle(n).Split(",")
                 For m As Integer = 0 To vEleSpl.Count - 1
@@ -130,7 +135,7 @@ Friend Class Converti_Ana
                 Next
             ElseIf vEle(n).Contains(" ") Then
                 Dim prima As String = Left(vEle(n), InStr(vEle(n), " ") - 1)
-                Dim seconda As String = Right(vEle(n), Len(vEle(n)) - InStr(vEle(n), " ") + 1)
+                Dim seconda As String = Right(vEle(n), Len(vEle(n)) - InStr(vEle(n), " "))
                 X2 = Right(New String("0", 10) & prima, 10)
                 X1 = "0_000000" & Right(New String("0", 10) & prima, 10) & "_0000000000_" & Right(New String("0", 10) & prima, 10) & "_0000000000_0000000000_1_00"
                 X2 = X2 & "_0000_" & Left(seconda & New String(" ", 20), 20) & "_0000000000_0000000000_1_0_0000000000"

@@ -57,7 +57,7 @@ Public Class ConsegneTests
     Public Sub A_people_list_becomes_commands_for_this_terminal()
         Using s As New Servizio("INPUT_USR=anag.txt")
             File.WriteAllText(Path.Combine(s.Terminale, "anag.txt"),
-                "1,x,123,ROSSI MARIO,y,07" & vbCrLf & "2,x,124,BIANCHI LUCA,y,03" & vbCrLf & "3,x,125,VERDI ANNA,y,00" & vbCrLf)
+                "1,x,123,ROSSI MARIO,y,07" & vbCrLf & vbCrLf & "4,x" & vbCrLf & "2,x,124,BIANCHI LUCA,y,03" & vbCrLf & "3,x,125,VERDI ANNA,y,00" & vbCrLf)
             Dim visti As List(Of String) = Comandi()
             Assert.Equal(6, visti.Count)
             Assert.StartsWith("SETPAR [AccessControl]", visti(0))
@@ -72,12 +72,11 @@ Public Class ConsegneTests
     <Fact>
     Public Sub A_people_list_becomes_user_and_card_files_when_both_are_named()
         Using s As New Servizio("INPUT_USR=anag.txt" & vbCrLf & "FILE_USERS=USERS.TXT" & vbCrLf & "FILE_CARDS=CARDS.TXT")
-            File.WriteAllText(Path.Combine(s.Terminale, "anag.txt"), "1,x,123,ROSSI MARIO,y,07" & vbCrLf & "2,x,124,BIANCHI LUCA,y,03" & vbCrLf)
+            File.WriteAllText(Path.Combine(s.Terminale, "anag.txt"), "1,x,123,ROSSI MARIO,y,07" & vbCrLf & vbCrLf & "2,x,124,BIANCHI LUCA,y,03" & vbCrLf)
             Dim risposta As String = Servizio.Terminal("/keepalive").Testo
-            Assert.Contains("file=CARDS.TXT" & vbCrLf, risposta)
-            Assert.EndsWith(vbCrLf & "0_0000000000000123_0000000000_0000000123_0000000000_0000000000_1_00" & vbCrLf, risposta)
-            Dim hash As String = risposta.Split({vbCrLf}, StringSplitOptions.None)(2).Substring(5)
-            risposta = Servizio.Terminal("/keepalive?file=CARDS.TXT&hash=" & hash).Testo
+            Dim carta As String = "0_0000000000000123_0000000000_0000000123_0000000000_0000000000_1_00" & vbCrLf
+            Assert.EndsWith("file=CARDS.TXT" & vbCrLf & "hash=" & Hash(carta) & vbCrLf & carta, risposta)
+            risposta = Servizio.Terminal("/keepalive?file=CARDS.TXT&hash=" & Hash(carta)).Testo
             Assert.Contains("file=USERS.TXT" & vbCrLf, risposta)
             Assert.EndsWith(vbCrLf & "0000000123_0000_ROSSI MARIO         _0000000000_0000000000_1_0_0000000000" & vbCrLf, risposta)
         End Using
