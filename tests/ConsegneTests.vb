@@ -86,12 +86,13 @@ Public Class ConsegneTests
     Public Sub Alarm_schedule_and_reason_codes_go_out_converted()
         Using s As New Servizio("INPUT_ALARM=allarmi.txt" & vbCrLf & "OUTPUT_ALARM=ALARMS.TXT" & vbCrLf & "RELE=2" & vbCrLf & "FESTIVI=S" & vbCrLf &
                                 "INPUT_CAUS=causali.txt" & vbCrLf & "OUTPUT_CAUS=REASONS.TXT")
-            File.WriteAllText(Path.Combine(s.Terminale, "allarmi.txt"), "# orari" & vbCrLf & "X, 08:30, 3, YES, YES, NO, YES, YES, NO, NO" & vbCrLf)
+            File.WriteAllText(Path.Combine(s.Terminale, "allarmi.txt"), "# orari" & vbCrLf & "X, 08:30, 3, YES, YES, NO, YES, YES, NO, NO" & vbCrLf & "0900102 XX.XX..." & vbCrLf)
             File.WriteAllText(Path.Combine(s.Terminale, "causali.txt"), "Causali" & vbCrLf & "05 Ferie" & vbCrLf & "06" & vbCrLf)
             Dim allarmi As String = Servizio.Terminal("/keepalive").Testo
             Assert.Contains("file=ALARMS.TXT" & vbCrLf, allarmi)
-            Assert.EndsWith(vbCrLf & "0830,2,3,11011001" & vbCrLf, allarmi)
-            Dim causali As String = Servizio.Terminal("/keepalive?file=ALARMS.TXT&hash=" & Hash("0830,2,3,11011001" & vbCrLf)).Testo
+            Dim orari As String = "0830,2,3,11011001" & vbCrLf & "0900,1,02,11011000" & vbCrLf
+            Assert.EndsWith(vbCrLf & orari, allarmi)
+            Dim causali As String = Servizio.Terminal("/keepalive?file=ALARMS.TXT&hash=" & Hash(orari)).Testo
             Assert.Contains("file=REASONS.TXT" & vbCrLf, causali)
             Assert.EndsWith(vbCrLf & "05,Ferie" & vbCrLf, causali)
             Assert.False(File.Exists(Path.Combine(s.Terminale, "allarmi.txt")))

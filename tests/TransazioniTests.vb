@@ -21,10 +21,17 @@ Public Class TransazioniTests
 
     <Fact>
     Public Sub Batch_saves_the_transactions_unchanged_without_format_files()
-        Using s As New Servizio("REC=REC.txt")
+        Using s As New Servizio("REC=REC.txt" & vbCrLf & "ALLREC=ALLREC.txt")
             Dim risposta = Servizio.Terminal("/batch?id=42", Batch)
             Assert.Equal("XPort" & vbCrLf & "id=42" & vbCrLf, risposta.Testo)
             Assert.Equal(Batch.Split({vbCrLf}, StringSplitOptions.RemoveEmptyEntries), s.Righe("REC.txt"))
+            Assert.Equal(2, s.Righe("ALLREC.txt").Length)
+            ' A record file that can't be written: no id, so the terminal sends the batch again,
+            ' and the transaction already in REC is not written there once per attempt.
+            Using New FileStream(Path.Combine(s.Uscita, "ALLREC.txt"), FileMode.Open, FileAccess.Read, FileShare.None)
+                Assert.DoesNotContain("id=", Servizio.Terminal("/batch?id=43", Batch).Testo)
+            End Using
+            Assert.Equal(3, s.Righe("REC.txt").Length)
         End Using
     End Sub
 

@@ -167,9 +167,10 @@ Partial Class Worker
             End If
         Catch ex As Exception
             ' Any failure, including a missing pending file or an oversized buffer, is logged at
-            ' level 0 together with the terminal's MAC address, and no reply is written from this
-            ' point.
+            ' level 0 together with the terminal's MAC address, and the connection is dropped with
+            ' no reply.
             WriteToEventLog("Error: " & ex.Message & " - " & Array_TERM(xz).Mac_Address, 0)
+            context.Response.Abort()
         End Try
     End Sub
     ''' <summary>
@@ -293,18 +294,18 @@ Partial Class Worker
     End Sub
     ''' <summary>
     ''' Appends one line to each non-empty target in ASCII, making up to three attempts when a write
-    ''' throws.
+    ''' throws; the third failure is thrown to the caller.
     ''' </summary>
     Private Sub Scrivi_File(sFileToWrite As String, sFileAccToWrite As String, TMB_CONV As String, hide As Boolean)
         ' ext counts attempts starting at 1; the third failure raises it to 4, which stops the
         ' loop.
         Dim ext As Integer = 1
         Dim Error_OCC As Boolean = False
-        ' The loop runs until Error_OCC becomes True, either after a pass with no exception or
-        ' after the attempt limit is reached.
+        Dim Scritto As Boolean = False
+        ' The loop runs until Error_OCC becomes True after a pass with no exception.
         Do While Not Error_OCC
             Try
-                If sFileToWrite <> "" Then
+                If sFileToWrite <> "" And Not Scritto Then
                     ' The StreamWriter opens in append mode and creates the file when it is
                     ' missing, so each call adds exactly one line.
                     Using sw As New StreamWriter(sFileToWrite, True, System.Text.Encoding.ASCII)
@@ -312,6 +313,7 @@ Partial Class Worker
                         sw.Close()
                         Error_OCC = True
                     End Using
+                    Scritto = True
                 End If
                 If sFileAccToWrite <> "" Then
                     Using sw As New StreamWriter(sFileAccToWrite, True, System.Text.Encoding.ASCII)
@@ -324,19 +326,17 @@ Partial Class Worker
                 ' loop when both targets are empty.
                 Error_OCC = True
             Catch
-                ' Each retry repeats both writes from the start, since the loop body is not split
-                ' per target.
+                ' A retry skips the first target once it is written.
                 ext += 1
                 If ext <= 3 Then
                     Error_OCC = False
                 Else
-                    Error_OCC = True
+                    Throw
                 End If
                 Err.Clear()
             End Try
         Loop
-        ' SetAttributes replaces the file's attributes with Hidden alone; it runs after the loop
-        ' even when all attempts failed.
+        ' SetAttributes replaces the file's attributes with Hidden alone.
         If hide Then File.SetAttributes(sFileToWrite, FileAttributes.Hidden)
     End Sub
 
@@ -770,6 +770,7 @@ Partial Class Worker
 
             ' Blank lines and lines starting with # are skipped.
             If Left(contenuto_File(idx), 1) <> "#" And Trim(contenuto_File(idx)) <> "" Then
+                Linea = ""
 
 
                 If contenuto_File(idx).Contains(",") Then
@@ -799,7 +800,7 @@ Partial Class Worker
                     ' In the fixed form, characters 1-4, 5 and 6-7 become the first three fields;
                     ' character 8 is skipped.
                     If Len(contenuto_File(idx)) = 16 Then
-                        Linea = Left(contenuto_File(idx), 4) & "," & Mid(contenuto_File(idx), 5, 1) & "," & Mid(contenuto_File(idx), 6, 2)
+                        Linea = Left(contenuto_File(idx), 4) & "," & Mid(contenuto_File(idx), 5, 1) & "," & Mid(contenuto_File(idx), 6, 2) & ","
                         ' Characters 9 to 16 each add 1 for X and 0 for anything else.
                         For index2 = 9 To 16
                             If Mid(contenuto_File(idx), index2, 1) = "X" Then
@@ -811,10 +812,10 @@ Partial Class Worker
                     End If
                 End If
                 'costruzione file allarmi.
-                If Right(Replace(Linea, ",", ""), 8) <> "00000000" Then
-                    ' A line is kept only if the last eight flag characters, with commas removed,
-                    ' are not all zero. In the example above the last eight are 11011000, so the
-                    ' line is kept.
+                If Linea <> "" And Right(Replace(Linea, ",", ""), 8) <> "00000000" Then
+                    ' A line in neither form is dropped. A line is kept only if the last eight flag
+                    ' characters, with commas removed, are not all zero. In the example above the last
+                    ' eight are 11011000, so the line is kept.
                     Stringa_output &= Linea & vbCrLf
 
                 End If
@@ -836,9 +837,9 @@ Partial Class Worker
             If IsNumeric(Left(Array_split(idx), 1)) Then
                 ' A line with no description after its two-character code is dropped. A line
                 ' reading 05 Holiday becomes 05,Holiday.
-                If Trim(Mid(Array_split(idx), 3, Len(Array_split(idx)) - 2)) <> "" Then
+                If Trim(Mid(Array_split(idx), 3)) <> "" Then
 
-                    Linea &= Left(Array_split(idx), 2) & "," & Trim(Mid(Array_split(idx), 3, Len(Array_split(idx)) - 2)) & vbCrLf
+                    Linea &= Left(Array_split(idx), 2) & "," & Trim(Mid(Array_split(idx), 3)) & vbCrLf
 
                 End If
             End If
