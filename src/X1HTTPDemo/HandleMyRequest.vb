@@ -10,8 +10,8 @@ Partial Class Worker
     ''' whose reply flag is off, makes ProcessRequest answer 404.
     ''' </summary>
     Private Function HandleMyRequest(request As HttpListenerRequest, replyString As StringBuilder) As Boolean
-        Dim Current_MAC As String = Array_TERM(xz).Mac_Address
-        Dim Current_GROUP As String = Array_TERM(xz).Group
+        Dim Current_MAC As String = Array_TERM(indice_TERM).Mac_Address
+        Dim Current_GROUP As String = Array_TERM(indice_TERM).Group
         Dim transazioni() As String
         Dim extra As String
 
@@ -25,7 +25,7 @@ Partial Class Worker
             messagetype = X1MessageType.Unknown
         End If
         ' Index 0 is the placeholder: the MAC is in no section of the INI file.
-        If messagetype = X1MessageType.Unknown Or xz = 0 Then Return False
+        If messagetype = X1MessageType.Unknown Or indice_TERM = 0 Then Return False
 
         Select Case messagetype
             Case X1MessageType.Batch
@@ -51,11 +51,11 @@ Partial Class Worker
                 If httpoptions.ipKeepalive <> "" Then replyString.Append(X1HTTPReply.tag_ip & "=" & httpoptions.ipKeepalive & vbCrLf)
                 If httpoptions.keepaliveextra <> "" Then replyString.Append(ConvertCrLf(httpoptions.keepaliveextra))
                 ' One file or one command is out at a time; ProcessRequest appends the file's bytes.
-                If Array_TERM(xz).Waiting And Array_TERM(xz).FileSent <> "" Then
-                    replyString.Append(X1HTTPReply.tag_fileok & "=" & Array_TERM(xz).Nome_File & vbCrLf)
-                    replyString.Append(X1HTTPReply.tag_hash & "=" & MD5CalcFile(File.ReadAllText(Array_TERM(xz).FileSent)) & vbCrLf)
-                ElseIf Array_TERM(xz).Waiting Then
-                    replyString.Append(X1HTTPReply.tag_commandok & "=" & Array_TERM(xz).array_Ana(0) & vbCrLf)
+                If Array_TERM(indice_TERM).Waiting And Array_TERM(indice_TERM).FileSent <> "" Then
+                    replyString.Append(X1HTTPReply.tag_fileok & "=" & Array_TERM(indice_TERM).Nome_File & vbCrLf)
+                    replyString.Append(X1HTTPReply.tag_hash & "=" & MD5CalcFile(File.ReadAllText(Array_TERM(indice_TERM).FileSent)) & vbCrLf)
+                ElseIf Array_TERM(indice_TERM).Waiting Then
+                    replyString.Append(X1HTTPReply.tag_commandok & "=" & Array_TERM(indice_TERM).array_Ana(0) & vbCrLf)
                 End If
                 Return True
         End Select
@@ -76,16 +76,16 @@ Partial Class Worker
         Dim Folder As String = RicercaParametriINI(Current_MAC, "OUTPUT_PATH", Current_GROUP) & RicercaParametriINI(Current_MAC, "FOLDER", Current_GROUP)
 
         'Conferma del file inviato: un hash errato lo lascia in attesa e viene rinviato
-        If Array_TERM(xz).FileSent <> "" AndAlso String.Equals(request.QueryString(X1HTTPReply.tag_fileok), Array_TERM(xz).Nome_File, StringComparison.OrdinalIgnoreCase) _
-            AndAlso request.QueryString(X1HTTPReply.tag_hash) = MD5CalcFile(File.ReadAllText(Array_TERM(xz).FileSent)) Then
-            File.Delete(Array_TERM(xz).FileSent)
-            Array_TERM(xz).FileSent = ""
-            Array_TERM(xz).Waiting = False
+        If Array_TERM(indice_TERM).FileSent <> "" AndAlso String.Equals(request.QueryString(X1HTTPReply.tag_fileok), Array_TERM(indice_TERM).Nome_File, StringComparison.OrdinalIgnoreCase) _
+            AndAlso request.QueryString(X1HTTPReply.tag_hash) = MD5CalcFile(File.ReadAllText(Array_TERM(indice_TERM).FileSent)) Then
+            File.Delete(Array_TERM(indice_TERM).FileSent)
+            Array_TERM(indice_TERM).FileSent = ""
+            Array_TERM(indice_TERM).Waiting = False
         End If
         'Conferma del comando inviato
-        If request.QueryString(X1HTTPReply.tag_commandok) <> "" And Array_TERM(xz).Waiting And Array_TERM(xz).FileSent = "" Then
-            Array_TERM(xz).array_Ana = Array_TERM(xz).array_Ana.Skip(1).ToArray()
-            Array_TERM(xz).Waiting = False
+        If request.QueryString(X1HTTPReply.tag_commandok) <> "" And Array_TERM(indice_TERM).Waiting And Array_TERM(indice_TERM).FileSent = "" Then
+            Array_TERM(indice_TERM).array_Ana = Array_TERM(indice_TERM).array_Ana.Skip(1).ToArray()
+            Array_TERM(indice_TERM).Waiting = False
         End If
 
         Copy_File_To_All(Current_MAC, Current_GROUP)
@@ -119,19 +119,19 @@ Partial Class Worker
         End If
 
         'Comandi in attesa (OnStop riscrive in command.cmd quelli non confermati)
-        If (Array_TERM(xz).array_Ana Is Nothing OrElse Array_TERM(xz).array_Ana.Count = 0) AndAlso File.Exists(Folder & "\command.cmd") Then
-            Array_TERM(xz).array_Ana = File.ReadAllLines(Folder & "\command.cmd").Where(Function(riga) Trim(riga) <> "").ToArray()
+        If (Array_TERM(indice_TERM).array_Ana Is Nothing OrElse Array_TERM(indice_TERM).array_Ana.Count = 0) AndAlso File.Exists(Folder & "\command.cmd") Then
+            Array_TERM(indice_TERM).array_Ana = File.ReadAllLines(Folder & "\command.cmd").Where(Function(riga) Trim(riga) <> "").ToArray()
             File.Delete(Folder & "\command.cmd")
         End If
 
-        If Not Array_TERM(xz).Waiting Then
+        If Not Array_TERM(indice_TERM).Waiting Then
             Dim Da_Inviare As FileInfo = New DirectoryInfo(Folder).GetFiles().Where(Function(f) LCase(f.Name) <> "command.cmd" And LCase(f.Name) <> "lock.lck").OrderBy(Function(f) f.Name).FirstOrDefault()
             If Da_Inviare IsNot Nothing Then
-                Array_TERM(xz).FileSent = Folder & "\" & Da_Inviare.Name
-                Array_TERM(xz).Nome_File = Da_Inviare.Name
-                Array_TERM(xz).Waiting = True
-            ElseIf Array_TERM(xz).array_Ana IsNot Nothing AndAlso Array_TERM(xz).array_Ana.Count > 0 Then
-                Array_TERM(xz).Waiting = True
+                Array_TERM(indice_TERM).FileSent = Folder & "\" & Da_Inviare.Name
+                Array_TERM(indice_TERM).Nome_File = Da_Inviare.Name
+                Array_TERM(indice_TERM).Waiting = True
+            ElseIf Array_TERM(indice_TERM).array_Ana IsNot Nothing AndAlso Array_TERM(indice_TERM).array_Ana.Count > 0 Then
+                Array_TERM(indice_TERM).Waiting = True
             End If
         End If
     End Sub

@@ -19,10 +19,10 @@ Partial Class Worker
     ''' </summary>
     Private httpoptions As X1HTTPReply = New X1HTTPReply()
     ''' <summary>
-    ''' Index into Array_TERM; every Array_TERM(xz) lookup in this class, for MAC address, group,
-    ''' waiting state or pending file, reads this entry.
+    ''' Index into Array_TERM; every Array_TERM(indice_TERM) lookup in this class, for MAC
+    ''' address, group, waiting state or pending file, reads this entry.
     ''' </summary>
-    Private xz As Integer
+    Private indice_TERM As Integer
     Private messagetype As X1MessageType
     ''' <summary>
     ''' One Worker is built per incoming request, and ProcessRequest is then called on it to produce
@@ -31,7 +31,7 @@ Partial Class Worker
     Public Sub New(context As HttpListenerContext, replyoptions As X1HTTPReply, Index As Integer)
         Me.context = context
         Me.httpoptions = replyoptions
-        Me.xz = Index
+        Me.indice_TERM = Index
     End Sub
     ''' <summary>
     ''' Replaces the four-character literal sequence backslash-r-backslash-n with a real carriage
@@ -86,11 +86,11 @@ Partial Class Worker
                     Dim responseArray As Byte() = Encoding.UTF8.GetBytes(replyString.ToString())
                     ' A file is only sent when the terminal entry is marked as waiting and names a
                     ' file path.
-                    If Array_TERM(xz).Waiting And Array_TERM(xz).FileSent <> "" Then Trovato = True
+                    If Array_TERM(indice_TERM).Waiting And Array_TERM(indice_TERM).FileSent <> "" Then Trovato = True
                     ' The pending file is only attached to keepalive requests; all other requests
                     ' get just the text reply even when a file is pending.
                     If Trovato AndAlso context.Request.RawUrl.Contains("/keepalive?") Then
-                        Dim fs As FileStream = New FileStream(Array_TERM(xz).FileSent, FileMode.Open, FileAccess.Read)
+                        Dim fs As FileStream = New FileStream(Array_TERM(indice_TERM).FileSent, FileMode.Open, FileAccess.Read)
                         Dim binaryReader As BinaryReader = New BinaryReader(fs)
                         ' The buffer holds the reply text followed by the whole file, so the file
                         ' starts at the index just after the last text byte.
@@ -169,7 +169,7 @@ Partial Class Worker
             ' Any failure, including a missing pending file or an oversized buffer, is logged at
             ' level 0 together with the terminal's MAC address, and the connection is dropped with
             ' no reply.
-            WriteToEventLog("Error: " & ex.Message & " - " & Array_TERM(xz).Mac_Address, 0)
+            WriteToEventLog("Error: " & ex.Message & " - " & Array_TERM(indice_TERM).Mac_Address, 0)
             context.Response.Abort()
         End Try
     End Sub
@@ -201,16 +201,16 @@ Partial Class Worker
                     ' name is placed under OUTPUT_PATH.
                     If Path.GetDirectoryName(RicercaParametriINI(Current_MAC, TMB_NAME & CStr(IIf(ext = 0, "", CStr(ext))), Current_GROUP)) <> "" Then
                         'con path
-                        If File.Exists(RicercaParametriINI(Current_MAC, "OUTPUT_PATH", Array_TERM(xz).Group) & RicercaParametriINI(Current_MAC, "FOLDER", Array_TERM(xz).Group) & "\Lock.lck") Then
+                        If File.Exists(RicercaParametriINI(Current_MAC, "OUTPUT_PATH", Array_TERM(indice_TERM).Group) & RicercaParametriINI(Current_MAC, "FOLDER", Array_TERM(indice_TERM).Group) & "\Lock.lck") Then
                             sFileToWrite = RicercaParametriINI(Current_MAC, TMB_NAME & CStr(IIf(ext = 0, "", CStr(ext))), Current_GROUP) & ".$$$"
                         Else
                             sFileToWrite = RicercaParametriINI(Current_MAC, TMB_NAME & CStr(IIf(ext = 0, "", CStr(ext))), Current_GROUP)
                         End If
                     Else
-                        If File.Exists(RicercaParametriINI(Current_MAC, "OUTPUT_PATH", Array_TERM(xz).Group) & RicercaParametriINI(Current_MAC, "FOLDER", Array_TERM(xz).Group) & "\Lock.lck") Then
-                            sFileToWrite = RicercaParametriINI(Current_MAC, "OUTPUT_PATH", Array_TERM(xz).Group) & RicercaParametriINI(Current_MAC, TMB_NAME & CStr(IIf(ext = 0, "", CStr(ext))), Current_GROUP) & ".$$$"
+                        If File.Exists(RicercaParametriINI(Current_MAC, "OUTPUT_PATH", Array_TERM(indice_TERM).Group) & RicercaParametriINI(Current_MAC, "FOLDER", Array_TERM(indice_TERM).Group) & "\Lock.lck") Then
+                            sFileToWrite = RicercaParametriINI(Current_MAC, "OUTPUT_PATH", Array_TERM(indice_TERM).Group) & RicercaParametriINI(Current_MAC, TMB_NAME & CStr(IIf(ext = 0, "", CStr(ext))), Current_GROUP) & ".$$$"
                         Else
-                            sFileToWrite = RicercaParametriINI(Current_MAC, "OUTPUT_PATH", Array_TERM(xz).Group) & RicercaParametriINI(Current_MAC, TMB_NAME & CStr(IIf(ext = 0, "", CStr(ext))), Current_GROUP)
+                            sFileToWrite = RicercaParametriINI(Current_MAC, "OUTPUT_PATH", Array_TERM(indice_TERM).Group) & RicercaParametriINI(Current_MAC, TMB_NAME & CStr(IIf(ext = 0, "", CStr(ext))), Current_GROUP)
                         End If
 
                     End If
@@ -227,10 +227,10 @@ Partial Class Worker
 
                     ' The cumulative file ignores Lock.lck and is always written to its own name.
                     If RicercaParametriINI(Current_MAC, ALLTMB_NAME & CStr(IIf(ext = 0, "", CStr(ext))), Current_GROUP) <> "" Then
-                        If Path.GetDirectoryName(RicercaParametriINI(Current_MAC, ALLTMB_NAME & CStr(IIf(ext = 0, "", CStr(ext))), Array_TERM(xz).Group)) <> "" Then
-                            sFileAccToWrite = RicercaParametriINI(Current_MAC, ALLTMB_NAME & CStr(IIf(ext = 0, "", CStr(ext))), Array_TERM(xz).Group)
+                        If Path.GetDirectoryName(RicercaParametriINI(Current_MAC, ALLTMB_NAME & CStr(IIf(ext = 0, "", CStr(ext))), Array_TERM(indice_TERM).Group)) <> "" Then
+                            sFileAccToWrite = RicercaParametriINI(Current_MAC, ALLTMB_NAME & CStr(IIf(ext = 0, "", CStr(ext))), Array_TERM(indice_TERM).Group)
                         Else
-                            sFileAccToWrite = RicercaParametriINI(Current_MAC, "OUTPUT_PATH", Array_TERM(xz).Group) & RicercaParametriINI(Current_MAC, ALLTMB_NAME & CStr(IIf(ext = 0, "", CStr(ext))), Array_TERM(xz).Group)
+                            sFileAccToWrite = RicercaParametriINI(Current_MAC, "OUTPUT_PATH", Array_TERM(indice_TERM).Group) & RicercaParametriINI(Current_MAC, ALLTMB_NAME & CStr(IIf(ext = 0, "", CStr(ext))), Array_TERM(indice_TERM).Group)
                         End If
                     End If
                     If sFileAccToWrite <> "" Then
@@ -249,16 +249,16 @@ Partial Class Worker
                 If ext = 5 Then
                     ' The access file is only written when an Accessi subfolder exists under the
                     ' terminal's folder.
-                    If Directory.Exists(RicercaParametriINI(Current_MAC, "OUTPUT_PATH", Array_TERM(xz).Group) & RicercaParametriINI(Current_MAC, "FOLDER", Array_TERM(xz).Group) & "\Accessi\") Then
+                    If Directory.Exists(RicercaParametriINI(Current_MAC, "OUTPUT_PATH", Array_TERM(indice_TERM).Group) & RicercaParametriINI(Current_MAC, "FOLDER", Array_TERM(indice_TERM).Group) & "\Accessi\") Then
                         ' The _ACC format suffix makes ConvertiFile map the direction through
                         ' Ritorna_Verso_ACC instead of the plain entry and exit codes.
                         TMB_CONV = ConvertiFile(transaction, "_ACC", Current_MAC, Current_GROUP)
-                        sFileToWrite = RicercaParametriINI(Current_MAC, "OUTPUT_PATH", Array_TERM(xz).Group) & RicercaParametriINI(Current_MAC, "FOLDER", Array_TERM(xz).Group) & "\Accessi\accessi.dat"
+                        sFileToWrite = RicercaParametriINI(Current_MAC, "OUTPUT_PATH", Array_TERM(indice_TERM).Group) & RicercaParametriINI(Current_MAC, "FOLDER", Array_TERM(indice_TERM).Group) & "\Accessi\accessi.dat"
                         Scrivi_File(sFileToWrite, "", TMB_CONV, False)
                     End If
                     '#Z-PORTAL_ENABLED=Y
                     'Scrittura file Z-PORTAL
-                    If RicercaParametriINI(Current_MAC, "Z-PORTAL_ENABLED", Array_TERM(xz).Group) = "Y" Then
+                    If RicercaParametriINI(Current_MAC, "Z-PORTAL_ENABLED", Array_TERM(indice_TERM).Group) = "Y" Then
                         Dim tmb_filename As String
                         Dim contenuto_tmb_filename As String
                         ' The portal record uses the _PORTAL format suffix and is written under
@@ -266,21 +266,21 @@ Partial Class Worker
                         TMB_CONV = ConvertiFile(transaction, "_PORTAL", Current_MAC, Current_GROUP)
                         ' An empty Z-PORTAL_FILENAME falls back to TMB.DAT in every path built
                         ' below.
-                        tmb_filename = RicercaParametriINI(Current_MAC, "Z-PORTAL_FILENAME", Array_TERM(xz).Group)
+                        tmb_filename = RicercaParametriINI(Current_MAC, "Z-PORTAL_FILENAME", Array_TERM(indice_TERM).Group)
                         ' As with the other outputs, Lock.lck in the group folder diverts records
                         ' to the .$$$ sidecar.
-                        If File.Exists(RicercaParametriINI(Current_MAC, "GROUP_PATH", Array_TERM(xz).Group) & "Lock.lck") Then
-                            sFileToWrite = RicercaParametriINI(Current_MAC, "GROUP_PATH", Array_TERM(xz).Group) & IIf(tmb_filename = "", "TMB.DAT", tmb_filename) & ".$$$"
+                        If File.Exists(RicercaParametriINI(Current_MAC, "GROUP_PATH", Array_TERM(indice_TERM).Group) & "Lock.lck") Then
+                            sFileToWrite = RicercaParametriINI(Current_MAC, "GROUP_PATH", Array_TERM(indice_TERM).Group) & IIf(tmb_filename = "", "TMB.DAT", tmb_filename) & ".$$$"
                         Else
                             ' With no lock, any records collected in the sidecar during an earlier
                             ' lock are appended to the main file and the sidecar is deleted before
                             ' the new record goes in, so records stay in arrival order.
-                            sFileToWrite = RicercaParametriINI(Current_MAC, "GROUP_PATH", Array_TERM(xz).Group) & IIf(tmb_filename = "", "TMB.DAT", tmb_filename)
-                            If File.Exists(RicercaParametriINI(Current_MAC, "GROUP_PATH", Array_TERM(xz).Group) & IIf(tmb_filename = "", "TMB.DAT", tmb_filename) & ".$$$") Then
+                            sFileToWrite = RicercaParametriINI(Current_MAC, "GROUP_PATH", Array_TERM(indice_TERM).Group) & IIf(tmb_filename = "", "TMB.DAT", tmb_filename)
+                            If File.Exists(RicercaParametriINI(Current_MAC, "GROUP_PATH", Array_TERM(indice_TERM).Group) & IIf(tmb_filename = "", "TMB.DAT", tmb_filename) & ".$$$") Then
                                 contenuto_tmb_filename = ""
-                                contenuto_tmb_filename = File.ReadAllText(RicercaParametriINI(Current_MAC, "GROUP_PATH", Array_TERM(xz).Group) & IIf(tmb_filename = "", "TMB.DAT", tmb_filename) & ".$$$")
+                                contenuto_tmb_filename = File.ReadAllText(RicercaParametriINI(Current_MAC, "GROUP_PATH", Array_TERM(indice_TERM).Group) & IIf(tmb_filename = "", "TMB.DAT", tmb_filename) & ".$$$")
                                 File.AppendAllText(sFileToWrite, contenuto_tmb_filename)
-                                File.Delete(RicercaParametriINI(Current_MAC, "GROUP_PATH", Array_TERM(xz).Group) & IIf(tmb_filename = "", "TMB.DAT", tmb_filename) & ".$$$")
+                                File.Delete(RicercaParametriINI(Current_MAC, "GROUP_PATH", Array_TERM(indice_TERM).Group) & IIf(tmb_filename = "", "TMB.DAT", tmb_filename) & ".$$$")
                             End If
                         End If
                         ' The portal file is written with hide set, so Scrivi_File marks it hidden
@@ -433,12 +433,12 @@ Partial Class Worker
                                         If IsRightLeft Then
                                             ' Left-aligned: value first, then zeros, cut to Count
                                             ' characters.
-                                            rTMB &= Left(RicercaParametriINI(Current_MAC, "TERM_NR", Array_TERM(xz).Group) & New String("0", Count), Count)
+                                            rTMB &= Left(RicercaParametriINI(Current_MAC, "TERM_NR", Array_TERM(indice_TERM).Group) & New String("0", Count), Count)
                                         Else
                                             ' Right-aligned: zeros first, then the value, keeping
                                             ' the last Count characters, which also truncates
                                             ' longer values from the left.
-                                            rTMB &= Right(New String("0", Count) & RicercaParametriINI(Current_MAC, "TERM_NR", Array_TERM(xz).Group), Count)
+                                            rTMB &= Right(New String("0", Count) & RicercaParametriINI(Current_MAC, "TERM_NR", Array_TERM(indice_TERM).Group), Count)
                                         End If
                                     ' Same padding rules as %t over the same TERM_NR value, but
                                     ' with a default width of 3.
@@ -454,9 +454,9 @@ Partial Class Worker
                                             Count = 3
                                         End If
                                         If IsRightLeft Then
-                                            rTMB &= Left(RicercaParametriINI(Current_MAC, "TERM_NR", Array_TERM(xz).Group) & New String("0", Count), Count)
+                                            rTMB &= Left(RicercaParametriINI(Current_MAC, "TERM_NR", Array_TERM(indice_TERM).Group) & New String("0", Count), Count)
                                         Else
-                                            rTMB &= Right(New String("0", Count) & RicercaParametriINI(Current_MAC, "TERM_NR", Array_TERM(xz).Group), Count)
+                                            rTMB &= Right(New String("0", Count) & RicercaParametriINI(Current_MAC, "TERM_NR", Array_TERM(indice_TERM).Group), Count)
                                         End If
                                     ' The reason code, field 4, with a default width of 10
                                     ' zero-padded digits.
@@ -662,7 +662,7 @@ Partial Class Worker
                 Next
                 ' The terminal number is filled after the loop, zero-padded to the width of the T
                 ' run.
-                If rTMB.IndexOf("T") >= 0 Then Mid(rTMB, rTMB.IndexOf("T") + 1, rTMB.LastIndexOf("T") - rTMB.IndexOf("T") + 1) = Right(New String("0", rTMB.LastIndexOf("T") - rTMB.IndexOf("T") + 1) & RicercaParametriINI(Current_MAC, "TERM_NR", Array_TERM(xz).Group), rTMB.LastIndexOf("T") - rTMB.IndexOf("T") + 1)
+                If rTMB.IndexOf("T") >= 0 Then Mid(rTMB, rTMB.IndexOf("T") + 1, rTMB.LastIndexOf("T") - rTMB.IndexOf("T") + 1) = Right(New String("0", rTMB.LastIndexOf("T") - rTMB.IndexOf("T") + 1) & RicercaParametriINI(Current_MAC, "TERM_NR", Array_TERM(indice_TERM).Group), rTMB.LastIndexOf("T") - rTMB.IndexOf("T") + 1)
             Else
                 rTMB = TMB
             End If
