@@ -83,11 +83,11 @@ Public Class TransazioniTests
         Using s As New Servizio("REC=REC.txt")
             Assert.Equal(404, Servizio.Terminal("/online?id=5&trsn=20261218,101500,1,345,0,33").Stato)
             Assert.Empty(s.Righe("REC.txt"))
-            X1HTTPReply.onlineereply = True
+            X1HTTPReply.onlinereply = True
             Try
                 Assert.Equal("XPort" & vbCrLf & "id=5" & vbCrLf, Servizio.Terminal("/online?id=5&trsn=20261218,101500,1,345,0,33").Testo)
             Finally
-                X1HTTPReply.onlineereply = False
+                X1HTTPReply.onlinereply = False
             End Try
             Assert.Equal({"20261218,101500,1,345,0,33"}, s.Righe("REC.txt"))
         End Using

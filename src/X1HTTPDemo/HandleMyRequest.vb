@@ -40,7 +40,7 @@ Partial Class Worker
                 transazioni = corpo.ToString.Split(ControlChars.Cr, ControlChars.Lf)
                 extra = httpoptions.batchextra
             Case X1MessageType.Online
-                If Not X1HTTPReply.onlineereply Then Return False
+                If Not X1HTTPReply.onlinereply Then Return False
                 transazioni = {request.QueryString(X1HTTPReply.tag_trnsc)}
                 extra = httpoptions.onlineextra
             Case Else
