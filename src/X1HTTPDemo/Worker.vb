@@ -297,13 +297,13 @@ Partial Class Worker
     ''' throws; the third failure is thrown to the caller.
     ''' </summary>
     Private Sub Scrivi_File(sFileToWrite As String, sFileAccToWrite As String, TMB_CONV As String, hide As Boolean)
-        ' ext counts attempts starting at 1; the third failure raises it to 4, which stops the
-        ' loop.
-        Dim ext As Integer = 1
-        Dim Error_OCC As Boolean = False
+        ' Tentativo counts attempts starting at 1; the third failure raises it to 4 and is
+        ' thrown.
+        Dim Tentativo As Integer = 1
+        Dim Completato As Boolean = False
         Dim Scritto As Boolean = False
-        ' The loop runs until Error_OCC becomes True after a pass with no exception.
-        Do While Not Error_OCC
+        ' The loop runs until Completato becomes True after a pass with no exception.
+        Do While Not Completato
             Try
                 If sFileToWrite <> "" And Not Scritto Then
                     ' The StreamWriter opens in append mode and creates the file when it is
@@ -311,7 +311,7 @@ Partial Class Worker
                     Using sw As New StreamWriter(sFileToWrite, True, System.Text.Encoding.ASCII)
                         sw.WriteLine(TMB_CONV)
                         sw.Close()
-                        Error_OCC = True
+                        Completato = True
                     End Using
                     Scritto = True
                 End If
@@ -319,17 +319,17 @@ Partial Class Worker
                     Using sw As New StreamWriter(sFileAccToWrite, True, System.Text.Encoding.ASCII)
                         sw.WriteLine(TMB_CONV)
                         sw.Close()
-                        Error_OCC = True
+                        Completato = True
                     End Using
                 End If
                 ' Reaching here means both writes succeeded or were skipped, which also ends the
                 ' loop when both targets are empty.
-                Error_OCC = True
+                Completato = True
             Catch
                 ' A retry skips the first target once it is written.
-                ext += 1
-                If ext <= 3 Then
-                    Error_OCC = False
+                Tentativo += 1
+                If Tentativo <= 3 Then
+                    Completato = False
                 Else
                     Throw
                 End If
