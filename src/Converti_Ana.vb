@@ -29,14 +29,14 @@ Friend Class Converti_Ana
             ' error is logged and Input is left in place.
             Dim vEle() As String = System.IO.File.ReadAllLines(Input)
             Dim vEleSpl() As String
-            Dim X1 As String = ""
-            Dim X2 As String = ""
+            Dim Card As String = ""
+            Dim User As String = ""
             Dim Out As String = ""
 
             For n As Integer = 0 To vEle.Count - 1
                 ' A row that sets no entry, such as a blank one, writes nothing.
-                X1 = ""
-                X2 = ""
+                Card = ""
+                User = ""
                 If vEle(n).Contains(",") Then
                     ' Comma rows take the code from field 2, the name from field 3 and the
                     ' terminal from field 5; all other fields are ignored.
@@ -46,12 +46,12 @@ Friend Class Converti_Ana
                             ' The code is left-padded with zeros and cut to its last 10
                             ' characters, so "123" gives "0000000123" and longer codes lose their
                             ' leading characters.
-                            X2 = "RM " & Right(New String("0", 10) & vEleSpl(m), 10) & " USERS """ & Right(New String("0", 10) & vEleSpl(m), 10)
-                            X1 = "RM 0_000000" & Right(New String("0", 10) & vEleSpl(m), 10) & " CARDS 0_000000" & Right(New String("0", 10) & vEleSpl(m), 10) & "_0000000000_" & Right(New String("0", 10) & vEleSpl(m), 10) & "_0000000000_0000000000_1_00"
+                            User = "RM " & Right(New String("0", 10) & vEleSpl(m), 10) & " USERS """ & Right(New String("0", 10) & vEleSpl(m), 10)
+                            Card = "RM 0_000000" & Right(New String("0", 10) & vEleSpl(m), 10) & " CARDS 0_000000" & Right(New String("0", 10) & vEleSpl(m), 10) & "_0000000000_" & Right(New String("0", 10) & vEleSpl(m), 10) & "_0000000000_0000000000_1_00"
                         ElseIf m = 3 Then
                             ' The name is padded with spaces or truncated to exactly 20
                             ' characters.
-                            X2 = X2 & "_0000_" & Left(vEleSpl(m) & New String(" ", 20), 20) & "_0000000000_0000000000_1_0_0000000000"""
+                            User = User & "_0000_" & Left(vEleSpl(m) & New String(" ", 20), 20) & "_0000000000_0000000000_1_0_0000000000"""
                         ElseIf m = 5 Then
                             ' A field 5 starting with "00" keeps the row for every terminal.
                             ' Otherwise its first two characters must equal the padded terminal
@@ -59,8 +59,8 @@ Friend Class Converti_Ana
                             ' with fewer than six fields are never filtered.
                             If Left(vEleSpl(m), 2) <> "00" Then
                                 If Right("00" & n_term, 2) <> Left(vEleSpl(m), 2) Then
-                                    X1 = ""
-                                    X2 = ""
+                                    Card = ""
+                                    User = ""
                                     Exit For
                                 End If
                             End If
@@ -69,16 +69,16 @@ Friend Class Converti_Ana
                 ElseIf vEle(n).Contains(" ") Then
                     ' Space rows take the code from the text before the first space and the name
                     ' from the rest; no terminal filter applies to them.
-                    Dim prima As String = Left(vEle(n), InStr(vEle(n), " ") - 1)
-                    Dim seconda As String = Right(vEle(n), Len(vEle(n)) - InStr(vEle(n), " "))
-                    X2 = "RM " & Right(New String("0", 10) & prima, 10) & " USERS """ & Right(New String("0", 10) & prima, 10)
-                    X1 = "RM 0_000000" & Right(New String("0", 10) & prima, 10) & " CARDS 0_000000" & Right(New String("0", 10) & prima, 10) & "_0000000000_" & Right(New String("0", 10) & prima, 10) & "_0000000000_0000000000_1_00"
-                    X2 = X2 & "_0000_" & Left(seconda & New String(" ", 20), 20) & "_0000000000_0000000000_1_0_0000000000"""
+                    Dim Codice As String = Left(vEle(n), InStr(vEle(n), " ") - 1)
+                    Dim Nome As String = Right(vEle(n), Len(vEle(n)) - InStr(vEle(n), " "))
+                    User = "RM " & Right(New String("0", 10) & Codice, 10) & " USERS """ & Right(New String("0", 10) & Codice, 10)
+                    Card = "RM 0_000000" & Right(New String("0", 10) & Codice, 10) & " CARDS 0_000000" & Right(New String("0", 10) & Codice, 10) & "_0000000000_" & Right(New String("0", 10) & Codice, 10) & "_0000000000_0000000000_1_00"
+                    User = User & "_0000_" & Left(Nome & New String(" ", 20), 20) & "_0000000000_0000000000_1_0_0000000000"""
                 End If
                 ' An entry is emitted only when both strings are set, and each entry writes its
                 ' card line before its user line.
-                If X1 <> "" And X2 <> "" Then
-                    Out = Out & X1 & vbCrLf & X2 & vbCrLf
+                If Card <> "" And User <> "" Then
+                    Out = Out & Card & vbCrLf & User & vbCrLf
                 End If
             Next
             ' With no entries nothing is written, but Input is still deleted.
@@ -106,44 +106,44 @@ Friend Class Converti_Ana
         ' There is no Try here, so a failure propagates to the caller and Input is not deleted.
         Dim vEle() As String = System.IO.File.ReadAllLines(Input)
         Dim vEleSpl() As String
-        Dim X1 As String = ""
-        Dim X2 As String = ""
+        Dim Card As String = ""
+        Dim User As String = ""
         Dim Out As String = ""
         Dim OutUsers As String = ""
         For n As Integer = 0 To vEle.Count - 1
-            X1 = ""
-            X2 = ""
+            Card = ""
+            User = ""
             If vEle(n).Contains(",") Then
                 vEleSpl = vEle(n).Split(",")
                 For m As Integer = 0 To vEleSpl.Count - 1
                     If m = 2 Then
                         ' Parsing and filtering match the command variant, but the lines carry no
                         ' RM prefixes or quotes.
-                        X2 = Right(New String("0", 10) & vEleSpl(m), 10)
-                        X1 = "0_000000" & Right(New String("0", 10) & vEleSpl(m), 10) & "_0000000000_" & Right(New String("0", 10) & vEleSpl(m), 10) & "_0000000000_0000000000_1_00"
+                        User = Right(New String("0", 10) & vEleSpl(m), 10)
+                        Card = "0_000000" & Right(New String("0", 10) & vEleSpl(m), 10) & "_0000000000_" & Right(New String("0", 10) & vEleSpl(m), 10) & "_0000000000_0000000000_1_00"
                     ElseIf m = 3 Then
-                        X2 = X2 & "_0000_" & Left(vEleSpl(m) & New String(" ", 20), 20) & "_0000000000_0000000000_1_0_0000000000"
+                        User = User & "_0000_" & Left(vEleSpl(m) & New String(" ", 20), 20) & "_0000000000_0000000000_1_0_0000000000"
                     ElseIf m = 5 Then
                         If Left(vEleSpl(m), 2) <> "00" Then
                             If Right("00" & n_term, 2) <> Left(vEleSpl(m), 2) Then
-                                X1 = ""
-                                X2 = ""
+                                Card = ""
+                                User = ""
                                 Exit For
                             End If
                         End If
                     End If
                 Next
             ElseIf vEle(n).Contains(" ") Then
-                Dim prima As String = Left(vEle(n), InStr(vEle(n), " ") - 1)
-                Dim seconda As String = Right(vEle(n), Len(vEle(n)) - InStr(vEle(n), " "))
-                X2 = Right(New String("0", 10) & prima, 10)
-                X1 = "0_000000" & Right(New String("0", 10) & prima, 10) & "_0000000000_" & Right(New String("0", 10) & prima, 10) & "_0000000000_0000000000_1_00"
-                X2 = X2 & "_0000_" & Left(seconda & New String(" ", 20), 20) & "_0000000000_0000000000_1_0_0000000000"
+                Dim Codice As String = Left(vEle(n), InStr(vEle(n), " ") - 1)
+                Dim Nome As String = Right(vEle(n), Len(vEle(n)) - InStr(vEle(n), " "))
+                User = Right(New String("0", 10) & Codice, 10)
+                Card = "0_000000" & Right(New String("0", 10) & Codice, 10) & "_0000000000_" & Right(New String("0", 10) & Codice, 10) & "_0000000000_0000000000_1_00"
+                User = User & "_0000_" & Left(Nome & New String(" ", 20), 20) & "_0000000000_0000000000_1_0_0000000000"
             End If
-            If X1 <> "" And X2 <> "" Then
+            If Card <> "" And User <> "" Then
                 ' Cards and users are collected separately and appended to their own files.
-                Out = Out & X1 & vbCrLf
-                OutUsers = OutUsers & X2 & vbCrLf
+                Out = Out & Card & vbCrLf
+                OutUsers = OutUsers & User & vbCrLf
             End If
         Next
         If Out <> "" Then
