@@ -190,7 +190,7 @@ Partial Class Worker
             For ext = 0 To 5
                 ' A pass is only written when either the main file key or the cumulative file key
                 ' for that suffix has a value.
-                If RicercaParametriINI(Current_MAC, TMB_NAME & CStr(IIf(ext = 0, "", CStr(ext))), Current_GROUP) <> "" Or RicercaParametriINI(Current_MAC, ALLTMB_NAME & CStr(IIf(ext = 0, "", CStr(ext))), Current_GROUP) <> "" Then
+                If RicercaParametriINI(Current_MAC, TMB_NAME & IIf(ext = 0, "", CStr(ext)), Current_GROUP) <> "" Or RicercaParametriINI(Current_MAC, ALLTMB_NAME & IIf(ext = 0, "", CStr(ext)), Current_GROUP) <> "" Then
                     'creo TMB
                     TMB_CONV = ConvertiFile(transaction, IIf(ext = 0, "", CStr(ext)), Current_MAC, Current_GROUP)
                     sFileToWrite = ""
@@ -199,18 +199,18 @@ Partial Class Worker
                     If TMB_CONV = "" Then Exit For
                     ' A configured name that already holds a folder is used as it is; a bare file
                     ' name is placed under OUTPUT_PATH.
-                    If Path.GetDirectoryName(RicercaParametriINI(Current_MAC, TMB_NAME & CStr(IIf(ext = 0, "", CStr(ext))), Current_GROUP)) <> "" Then
+                    If Path.GetDirectoryName(RicercaParametriINI(Current_MAC, TMB_NAME & IIf(ext = 0, "", CStr(ext)), Current_GROUP)) <> "" Then
                         'con path
                         If File.Exists(RicercaParametriINI(Current_MAC, "OUTPUT_PATH", Array_TERM(indice_TERM).Group) & RicercaParametriINI(Current_MAC, "FOLDER", Array_TERM(indice_TERM).Group) & "\Lock.lck") Then
-                            sFileToWrite = RicercaParametriINI(Current_MAC, TMB_NAME & CStr(IIf(ext = 0, "", CStr(ext))), Current_GROUP) & ".$$$"
+                            sFileToWrite = RicercaParametriINI(Current_MAC, TMB_NAME & IIf(ext = 0, "", CStr(ext)), Current_GROUP) & ".$$$"
                         Else
-                            sFileToWrite = RicercaParametriINI(Current_MAC, TMB_NAME & CStr(IIf(ext = 0, "", CStr(ext))), Current_GROUP)
+                            sFileToWrite = RicercaParametriINI(Current_MAC, TMB_NAME & IIf(ext = 0, "", CStr(ext)), Current_GROUP)
                         End If
                     Else
                         If File.Exists(RicercaParametriINI(Current_MAC, "OUTPUT_PATH", Array_TERM(indice_TERM).Group) & RicercaParametriINI(Current_MAC, "FOLDER", Array_TERM(indice_TERM).Group) & "\Lock.lck") Then
-                            sFileToWrite = RicercaParametriINI(Current_MAC, "OUTPUT_PATH", Array_TERM(indice_TERM).Group) & RicercaParametriINI(Current_MAC, TMB_NAME & CStr(IIf(ext = 0, "", CStr(ext))), Current_GROUP) & ".$$$"
+                            sFileToWrite = RicercaParametriINI(Current_MAC, "OUTPUT_PATH", Array_TERM(indice_TERM).Group) & RicercaParametriINI(Current_MAC, TMB_NAME & IIf(ext = 0, "", CStr(ext)), Current_GROUP) & ".$$$"
                         Else
-                            sFileToWrite = RicercaParametriINI(Current_MAC, "OUTPUT_PATH", Array_TERM(indice_TERM).Group) & RicercaParametriINI(Current_MAC, TMB_NAME & CStr(IIf(ext = 0, "", CStr(ext))), Current_GROUP)
+                            sFileToWrite = RicercaParametriINI(Current_MAC, "OUTPUT_PATH", Array_TERM(indice_TERM).Group) & RicercaParametriINI(Current_MAC, TMB_NAME & IIf(ext = 0, "", CStr(ext)), Current_GROUP)
                         End If
 
                     End If
@@ -226,11 +226,11 @@ Partial Class Worker
                     sFileAccToWrite = ""
 
                     ' The cumulative file ignores Lock.lck and is always written to its own name.
-                    If RicercaParametriINI(Current_MAC, ALLTMB_NAME & CStr(IIf(ext = 0, "", CStr(ext))), Current_GROUP) <> "" Then
-                        If Path.GetDirectoryName(RicercaParametriINI(Current_MAC, ALLTMB_NAME & CStr(IIf(ext = 0, "", CStr(ext))), Array_TERM(indice_TERM).Group)) <> "" Then
-                            sFileAccToWrite = RicercaParametriINI(Current_MAC, ALLTMB_NAME & CStr(IIf(ext = 0, "", CStr(ext))), Array_TERM(indice_TERM).Group)
+                    If RicercaParametriINI(Current_MAC, ALLTMB_NAME & IIf(ext = 0, "", CStr(ext)), Current_GROUP) <> "" Then
+                        If Path.GetDirectoryName(RicercaParametriINI(Current_MAC, ALLTMB_NAME & IIf(ext = 0, "", CStr(ext)), Array_TERM(indice_TERM).Group)) <> "" Then
+                            sFileAccToWrite = RicercaParametriINI(Current_MAC, ALLTMB_NAME & IIf(ext = 0, "", CStr(ext)), Array_TERM(indice_TERM).Group)
                         Else
-                            sFileAccToWrite = RicercaParametriINI(Current_MAC, "OUTPUT_PATH", Array_TERM(indice_TERM).Group) & RicercaParametriINI(Current_MAC, ALLTMB_NAME & CStr(IIf(ext = 0, "", CStr(ext))), Array_TERM(indice_TERM).Group)
+                            sFileAccToWrite = RicercaParametriINI(Current_MAC, "OUTPUT_PATH", Array_TERM(indice_TERM).Group) & RicercaParametriINI(Current_MAC, ALLTMB_NAME & IIf(ext = 0, "", CStr(ext)), Array_TERM(indice_TERM).Group)
                         End If
                     End If
                     If sFileAccToWrite <> "" Then
