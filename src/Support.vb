@@ -33,17 +33,15 @@ Public Class Support
         'Write a User-String in User-Section to standard INI file "nomeMIO.ini"
         '=================================================
 
-        Dim WriteString As String
         If NomeFileINI = "" Then
             ' BaseDirectory ends with a backslash, so GetDirectoryName returns the directory
             ' itself; for example, "C:\app\" becomes "C:\app" and then "C:\app\XPort.ini".
             NomeFileINI = Path.GetDirectoryName(AppDomain.CurrentDomain.BaseDirectory)
             NomeFileINI = NomeFileINI & "\" & APP_NAME & ".ini"
         End If
-        WriteString = WritePrivateProfileString(Sezione, Key, Valore, NomeFileINI)
         ' The integer result of the API is returned converted to a string, where nonzero means
         ' success.
-        WriteINIString = WriteString
+        WriteINIString = WritePrivateProfileString(Sezione, Key, Valore, NomeFileINI)
     End Function
 
 

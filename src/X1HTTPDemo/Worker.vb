@@ -260,7 +260,6 @@ Partial Class Worker
                     'Scrittura file Z-PORTAL
                     If RicercaParametriINI(Current_MAC, "Z-PORTAL_ENABLED", Array_TERM(indice_TERM).Group) = "Y" Then
                         Dim tmb_filename As String
-                        Dim contenuto_tmb_filename As String
                         ' The portal record uses the _PORTAL format suffix and is written under
                         ' GROUP_PATH.
                         TMB_CONV = ConvertiFile(transaction, "_PORTAL", Current_MAC, Current_GROUP)
@@ -277,9 +276,7 @@ Partial Class Worker
                             ' the new record goes in, so records stay in arrival order.
                             sFileToWrite = RicercaParametriINI(Current_MAC, "GROUP_PATH", Array_TERM(indice_TERM).Group) & IIf(tmb_filename = "", "TMB.DAT", tmb_filename)
                             If File.Exists(RicercaParametriINI(Current_MAC, "GROUP_PATH", Array_TERM(indice_TERM).Group) & IIf(tmb_filename = "", "TMB.DAT", tmb_filename) & ".$$$") Then
-                                contenuto_tmb_filename = ""
-                                contenuto_tmb_filename = File.ReadAllText(RicercaParametriINI(Current_MAC, "GROUP_PATH", Array_TERM(indice_TERM).Group) & IIf(tmb_filename = "", "TMB.DAT", tmb_filename) & ".$$$")
-                                File.AppendAllText(sFileToWrite, contenuto_tmb_filename)
+                                File.AppendAllText(sFileToWrite, File.ReadAllText(RicercaParametriINI(Current_MAC, "GROUP_PATH", Array_TERM(indice_TERM).Group) & IIf(tmb_filename = "", "TMB.DAT", tmb_filename) & ".$$$"))
                                 File.Delete(RicercaParametriINI(Current_MAC, "GROUP_PATH", Array_TERM(indice_TERM).Group) & IIf(tmb_filename = "", "TMB.DAT", tmb_filename) & ".$$$")
                             End If
                         End If
