@@ -688,7 +688,7 @@ Partial Class Worker
     ''' to the configured exit or entry code chosen from the direction field.
     ''' </summary>
     Private Function Ritorna_Verso_ACC(Verso_Vero As String, Campi_Controllo As String, default_Uscita As String, Default_Entrata As String)
-        Dim VariaConta As String
+        Dim Codice_Verso As String
         ' The control field arrives as a String and is compared against the numeric Case values.
         Select Case Campi_Controllo
             Case 33
@@ -741,11 +741,11 @@ Partial Class Worker
         If Verso_Vero = "0" Then
             ' Direction 0 means exit and any other value means entry, matching the plain v
             ' directive in ConvertiFile.
-            VariaConta = default_Uscita
+            Codice_Verso = default_Uscita
         Else
-            VariaConta = Default_Entrata
+            Codice_Verso = Default_Entrata
         End If
-        Return VariaConta
+        Return Codice_Verso
     End Function
     ''' <summary>
     ''' Rewrites an alarm schedule file into comma lines of time, relay and code followed by one 0
